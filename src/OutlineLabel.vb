@@ -1,0 +1,36 @@
+Imports System.Drawing.Drawing2D
+
+Public Class OutlineLabel
+    Inherits Label
+
+    Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
+        Dim outlineColor As Color = Color.Black ' 外圍顏色
+        ' The text fill uses ForeColor, whatever the variable is named.
+        Dim backColor As Color = Me.ForeColor
+        Dim g As Graphics = e.Graphics
+
+        ' 設置文字的顯示格式為居中
+        Dim sFormat As New StringFormat()
+        sFormat.Alignment = StringAlignment.Center
+        sFormat.LineAlignment = StringAlignment.Center
+
+        ' 顯示四周的外圍
+        For i As Integer = -2 To 2
+            For j As Integer = -2 To 2
+                ' The centre is skipped because the fill is drawn there last.
+                If i <> 0 Or j <> 0 Then
+                    Dim backBrush As New SolidBrush(outlineColor)
+                    g.DrawString(Me.Text, Me.Font, backBrush, _
+                    New RectangleF(0 + i, 0 + j, Me.Width, Me.Height), _
+                    sFormat)
+                End If
+            Next
+        Next
+
+        ' 顯示文字
+        g.DrawString(Me.Text, Me.Font, New SolidBrush(backColor), _
+        New RectangleF(0, 0, Me.Width, Me.Height), _
+        sFormat)
+    End Sub
+
+End Class
