@@ -68,12 +68,7 @@ Module UrlAclHelper
             .RedirectStandardError = True,
             .CreateNoWindow = True
         }
-        ' ArgumentList passes each piece separately, so url and user need no manual quoting.
-        psi.ArgumentList.Add("http")
-        psi.ArgumentList.Add("add")
-        psi.ArgumentList.Add("urlacl")
-        psi.ArgumentList.Add("url=" & url)
-        psi.ArgumentList.Add("user=" & user)
+        psi.Arguments = $"http add urlacl url={url} user={user}"
         Dim proc = Process.Start(psi)
 
         Dim output = proc.StandardOutput.ReadToEnd()

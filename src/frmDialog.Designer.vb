@@ -127,7 +127,6 @@ Partial Class frmDialog
         Controls.Add(labTitle)
         FormBorderStyle = FormBorderStyle.None
         MaximizeBox = False
-        MdiChildrenMinimizedAnchorBottom = False
         MinimizeBox = False
         Name = "frmDialog"
         ShowIcon = False
