@@ -8,7 +8,7 @@ Public Class Form1
     ''' My.Forms gives each thread a default instance of its own.
     ''' </summary>
     Public Shared Instance As Form1
-    Private player, effectPlayer As MpvPlayer
+    Friend player, effectPlayer As MpvPlayer
     ''' <summary>The Channel field of the song playing: 1 or 2 names the accompaniment channel.</summary>
     Private nowChannel As String = ""
 
@@ -19,7 +19,6 @@ Public Class Form1
             Me.Close()
             Return
         End If
-        Instance = Me
         Dim playBounds = screenBounds(playScrren)
         frmPlayer.Show()
         frmPlayer.Bounds = playBounds
@@ -36,6 +35,7 @@ Public Class Form1
         If webService Then StartWebService()
         goHome()
         showStatus()
+        Instance = Me
     End Sub
 
     ''' <summary>A screen number past the last screen means the primary screen.</summary>
@@ -117,9 +117,13 @@ Public Class Form1
             Case Keys.Home : goHome()
             Case Keys.F1
                 If frmDialog.showSearch() = DialogResult.OK AndAlso searchText <> "" Then
-                    ' The results take a level of their own, so Back returns to the menu shown before.
-                    lastMenuSelect(lastMenuPos) = i
-                    lastMenuPos = Math.Min(10, lastMenuPos + 1)
+                    ' The results take a level of their own (an empty lastMenu), so Back returns to
+                    ' the menu shown before; a search from the results replaces them.
+                    If lastMenu(lastMenuPos) <> "" Then
+                        lastMenuSelect(lastMenuPos) = i
+                        lastMenuPos = Math.Min(10, lastMenuPos + 1)
+                        lastMenu(lastMenuPos) = ""
+                    End If
                     SearchSong(searchText)
                     needListMenu = True
                     doLostFocus()
