@@ -231,12 +231,14 @@ Public Class Form1
         End If
         isPlaying = True
         isPaused = False
+        nowPos = 0
         nowTitle = songTitle
         frmMarkee.nowPlayTitle = songTitle
         zoomMode = zoomModeStd
         player("pause") = "no"
         applyAudio()
         applyZoom()
+        player.EndReason() ' the ends of the files before this one are not its end
         player.Command("loadfile", file)
         osdLogo.FadeIn()
         showStatus()

@@ -3,6 +3,16 @@ Imports Mono.Data.Sqlite
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
+''' <summary>Every test class shares the one running program, closed as the last test ends.</summary>
+<CollectionDefinition("App")>
+Public Class AppCollection
+    Implements ICollectionFixture(Of AppCollection), IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Form1.Instance IsNot Nothing Then Ui(Sub() Form1.Instance.Close())
+    End Sub
+End Class
+
 ''' <summary>
 ''' Starts the real program once: a folder with config.ini, song.mdb made from song.sql and short
 ''' WAV files, and Form1 running its message loop on a thread of its own.

@@ -1,3 +1,4 @@
+<Collection("App")>
 Public Class PlaybackTests
 
     Private Function Prop(name As String) As String

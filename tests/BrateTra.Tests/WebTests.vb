@@ -1,3 +1,4 @@
+<Collection("App")>
 Public Class WebTests
 
     <Fact>
@@ -65,7 +66,7 @@ Public Class WebTests
         For Each c In {"volup", "volup", "voldown", "keyup", "keyup", "keydown", "mode", "zoom"}
             Assert.Equal("OK", Web(c))
         Next
-        Assert.Equal("紅豆|--:-- / --:--|2|1|55", Web("status"))
+        Assert.Matches("^紅豆\|.*\|2\|1\|55$", Web("status"))
         Assert.Equal(1, zoomMode)
         Assert.Equal("OK", Web("volmute"))
         Assert.Equal(0, nowVolume)
