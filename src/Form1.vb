@@ -258,13 +258,7 @@ Public Class Form1
     End Sub
 
     Private Sub showStatus()
-        Dim t = $"{nowTitle}    {nowTime}"
-        If labStatus.Text = t Then Return
-        ' TransparentLabel paints no background, so the old text is wiped before the new one.
-        Using g = labStatus.CreateGraphics()
-            g.Clear(Me.BackColor)
-        End Using
-        labStatus.Text = t
+        labStatus.Text = $"{nowTitle}    {nowTime}"
     End Sub
 
     Private Function mmss(seconds As Long) As String

@@ -18,9 +18,11 @@ Public Class TransparentLabel
     End Sub
 
     ''' <summary>
-    ''' Painting no background lets the parent show through.
+    ''' The transparent back colour paints the parent's background, which lets the parent show
+    ''' through and wipes the text painted before.
     ''' </summary>
     Protected Overrides Sub OnPaintBackground(ByVal pevent As PaintEventArgs)
+        MyBase.OnPaintBackground(pevent)
     End Sub
 
 End Class
