@@ -123,13 +123,16 @@ Public Module App
         Return Ui(Function() Form1.Instance.lstFilename.Items.Cast(Of Object).Select(Function(x) x.ToString.Split(vbTab)(4)).ToArray())
     End Function
 
-    ''' <summary>Answers the next frmDialog from a timer on the window's thread, as a user would.</summary>
+    Public Shown As String
+
+    ''' <summary>Answers the next frmDialog from a timer on the window's thread, as a user would, and keeps its text in Shown.</summary>
     Sub Answer(ok As Boolean, Optional text As String = "")
         Dim t As New Windows.Forms.Timer With {.Interval = 200}
         AddHandler t.Tick, Sub()
                                Dim d = Application.OpenForms.OfType(Of frmDialog).FirstOrDefault()
                                If d Is Nothing Then Return
                                t.Stop()
+                               Shown = d.labTitle.Text & d.labURL.Text
                                d.txtSearch.Text = text
                                If ok Then d.btnOK.PerformClick() Else d.btnCancel.PerformClick()
                            End Sub

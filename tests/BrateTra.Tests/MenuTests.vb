@@ -107,6 +107,7 @@ Public Class MenuTests
         Ui(Sub()
                Answer(False)
                f.keyCheck(Keys.F3)
+               Assert.Contains("清空", Shown)
                Answer(False)
                f.keyCheck(Keys.F2)
            End Sub)

@@ -56,7 +56,7 @@ Public Class PlaybackTests
            End Sub)
         Assert.True(WaitFor(Function() nowPos > 1))
         Press(Keys.F5)
-        Assert.True(Val(Prop("time-pos")) < 1)
+        Assert.True(WaitFor(Function() Val(Form1.Instance.player("time-pos")) < 1))
         Press(Keys.F6)
         Assert.True(isPaused)
         Assert.Equal("yes", Prop("pause"))
@@ -143,7 +143,7 @@ Public Class PlaybackTests
         Dim f = Fresh()
         Ui(Sub() f.addQueByID("1001"))
         Press(Keys.D4)
-        Assert.True(WaitFor(Function() f.effectPlayer("path").EndsWith("sound/FX10.wav")))
+        Assert.True(WaitFor(Function() f.effectPlayer("playlist/0/filename").EndsWith("sound/FX10.wav")))
         Assert.Equal("紅豆", nowTitle)
     End Sub
 

@@ -76,7 +76,7 @@ Public Class WebTests
         Assert.Equal("play", Web("pause"))
         Assert.True(WaitFor(Function() nowPos > 1))
         Assert.Equal("OK", Web("replay"))
-        Assert.True(Val(Ui(Function() f.player("time-pos"))) < 1)
+        Assert.True(WaitFor(Function() Val(f.player("time-pos")) < 1))
         Assert.Equal("OK", Web("cut"))
         Assert.Equal("愛拼才會贏", nowTitle)
         Ui(Sub() autoPlayMode = True)
@@ -99,8 +99,8 @@ Public Class WebTests
     <Fact>
     Public Sub AutoPlayAndAutoAddFromThePhone()
         Fresh()
-        Sql("update Tbl_Song set Song_Count=1")
-        Assert.Equal("goList", Web("menu_autoadd_2"))
+        Sql("update Tbl_Song set Song_Count=0; update Tbl_Song set Song_Count=1 where Song_ID in ('1001','2001')")
+        Assert.Equal("goList", Web("menu_autoadd_3"))
         Assert.Equal(1, Queue().Length)
         Fresh()
         Assert.Equal("goHome", Web("menu_autoplay_5"))
@@ -131,6 +131,7 @@ Public Class WebTests
                Form1.Instance.keyCheck(Keys.PageDown)
                Form1.Instance.keyCheck(Keys.Enter)
            End Sub)
+        Assert.EndsWith($"http://{localIp}:{Port}", Shown)
         Assert.Equal(7, Rows().Length)
     End Sub
 End Class
