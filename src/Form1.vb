@@ -70,11 +70,17 @@ Public Class Form1
     End Sub
 
     Public Sub doLostFocus()
-        If needListMenu Then listMenu()
+        If needListMenu Then
+            listMenu()
+            needListMenu = False
+        End If
         lstMenu.Focus()
     End Sub
 
-    ''' <summary>The fixed menus return from loadMenu before it lists them, so this lists after it.</summary>
+    ''' <summary>
+    ''' The fixed menus return from loadMenu before it lists them, so this lists after it; a menu
+    ''' that loadMenu has listed already is not listed again.
+    ''' </summary>
     Private Sub showMenu(func As String)
         loadMenu(func)
         doLostFocus()
@@ -103,10 +109,11 @@ Public Class Form1
             Case Keys.PageDown : moveSelection(page)
             Case Keys.Enter
                 If i < 0 Then Return
+                Dim func As String = menuFunction(i + 1)
                 lastMenuSelect(lastMenuPos) = i
-                showMenu(menuFunction(i + 1))
+                showMenu(func)
                 ' A queued song leaves the list as it was, with the same row selected.
-                If Not needListMenu Then lstMenu.SelectedIndex = i
+                If Mid(func, 1, 5) = "song" & vbTab Then lstMenu.SelectedIndex = i
             Case Keys.Escape, Keys.Back
                 If lastMenuPos > 1 Then
                     lastMenuPos -= 1
