@@ -485,9 +485,10 @@ Module Main
 
         Dim x As Integer = 0
         ' n = -1 means no limit; otherwise at most n rows are loaded. Rows fill menu from index 1,
-        ' and the count is returned.
+        ' and the count is returned; the arrays grow when the rows outnumber them.
         Do While rs.Read And (n = -1 Or x < n)
             x += 1
+            If x > UBound(menu) Then ReDim Preserve menu(2 * x), menuFunction(2 * x)
             ' Display row fields in order: singer list, ID, sex, channel, title.
             menu(x) = $"{rs("SingerList").ToString()}{vbTab}{rs("ID").ToString()}{vbTab}{rs("Sex").ToString()}{vbTab}{rs("Channel").ToString()}{vbTab}{rs("Title").ToString()}"
             menuFunction(x) = $"song{vbTab}{rs("Title").ToString()}{vbTab}{rs("Path").ToString()}{vbTab}{rs("FileName").ToString()}{vbTab}{rs("Channel").ToString()}{vbTab}{rs("SingerList").ToString()}{vbTab}{rs("ID").ToString()}{vbTab}{rs("Sex").ToString()}{vbTab}{rs("SingerID").ToString()}"
@@ -506,6 +507,7 @@ Module Main
         Dim x As Integer = 0
         Do While rs.Read
             x += 1
+            If x > UBound(menu) Then ReDim Preserve menu(2 * x), menuFunction(2 * x)
             ' Row format is the stroke count plus "劃", then four tabs, then the name, so the name
             ' lands in the title field.
             menu(x) = rs("singer_Stroke") & "劃" & vbTab & vbTab & vbTab & vbTab & rs("singer_name").ToString()

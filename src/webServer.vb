@@ -255,31 +255,31 @@ Module webServer
     End Sub
 
     Function loadSong(sql As String, n As Integer) As Integer
-        Dim dr As OleDbDataReader = New OleDbCommand(sql, conn).ExecuteReader
         Dim c As Integer = 0
-
-        Do While dr.Read = True And (n = -1 Or n > c)
-            c += 1
-            webMenu(c) = $"song_{dr("ID").ToString}{vbTab}{dr("SingerList").ToString}{vbTab}{dr("ID").ToString}{vbTab}{dr("Sex").ToString}{vbTab}{dr("Title").ToString}{vbTab}{dr("SingerID").ToString}"
-        Loop
-        dr.Close()
+        Using dr As OleDbDataReader = New OleDbCommand(sql, conn).ExecuteReader
+            Do While dr.Read = True And (n = -1 Or n > c)
+                c += 1
+                If c > UBound(webMenu) Then ReDim Preserve webMenu(2 * c)
+                webMenu(c) = $"song_{dr("ID").ToString}{vbTab}{dr("SingerList").ToString}{vbTab}{dr("ID").ToString}{vbTab}{dr("Sex").ToString}{vbTab}{dr("Title").ToString}{vbTab}{dr("SingerID").ToString}"
+            Loop
+        End Using
         Return c
     End Function
 
     Function webLoadSinger(sex As Integer) As Integer
-        Dim dr As OleDbDataReader = New OleDbCommand($"Select * from tbl_singer where singer_sex={sex} order by singer_stroke, singer_name", conn).ExecuteReader
         Dim c As Integer = 0
-
-        Do While dr.Read = True
-            c += 1
-            webMenu(c) = $"singer_{dr("singer_id").ToString}{vbTab}{dr("singer_Stroke")}劃{vbTab}{vbTab}{vbTab}{dr("singer_name").ToString}"
-        Loop
-        dr.Close()
+        Using dr As OleDbDataReader = New OleDbCommand($"Select * from tbl_singer where singer_sex={sex} order by singer_stroke, singer_name", conn).ExecuteReader
+            Do While dr.Read = True
+                c += 1
+                If c > UBound(webMenu) Then ReDim Preserve webMenu(2 * c)
+                webMenu(c) = $"singer_{dr("singer_id").ToString}{vbTab}{dr("singer_Stroke")}劃{vbTab}{vbTab}{vbTab}{dr("singer_name").ToString}"
+            Loop
+        End Using
         Return c
     End Function
 
     Function webListResult(n As Integer) As String
-        Dim result As String = "<table id=""tbl_menu"" cellpadding=0 cellspacing=0>"
+        Dim result As New System.Text.StringBuilder("<table id=""tbl_menu"" cellpadding=0 cellspacing=0>")
         Dim data1, data2, data3, data4, data5, data6 As String
         Dim data As Object
         Dim t As Integer = 0
@@ -291,32 +291,32 @@ Module webServer
             data4 = If(data.Length > 3, data(3), "")
             data3 = If(data.Length > 4, data(4), "")
             data5 = If(data.Length > 5, data(5), "")
-            result &= "<tr ><td Class=""rowItem"">"
-            result &= $"<table cellpadding=0 cellspacing=0><tr Class=""rowItem""><td Class=""singer{data4}"""
+            result.Append("<tr ><td Class=""rowItem"">")
+            result.Append($"<table cellpadding=0 cellspacing=0><tr Class=""rowItem""><td Class=""singer{data4}""")
             If IsNumeric(data2) Then
-                result &= $" onClick=""getMenu('singer_{data5}');"""
+                result.Append($" onClick=""getMenu('singer_{data5}');""")
             Else
-                result &= $" onClick=""getMenu('{data6}');"""
+                result.Append($" onClick=""getMenu('{data6}');""")
             End If
-            result &= $">{data1}</td><td class=""title"" rowspan=2 onClick=""getMenu('{data6}');"">{data3}</td></tr>"
-            result &= $"<tr><td class=""number"""
+            result.Append($">{data1}</td><td class=""title"" rowspan=2 onClick=""getMenu('{data6}');"">{data3}</td></tr>")
+            result.Append($"<tr><td class=""number""")
             If IsNumeric(data2) Then
-                result &= $" onClick=""getMenu('singer_{data5}');"""
+                result.Append($" onClick=""getMenu('singer_{data5}');""")
             Else
-                result &= $" onClick=""getMenu('{data6}');"""
+                result.Append($" onClick=""getMenu('{data6}');""")
             End If
-            result &= $">{data2}</td></tr></table>"
-            result &= "</td></tr>"
+            result.Append($">{data2}</td></tr></table>")
+            result.Append("</td></tr>")
             t += 1
         Next
         For i As Integer = (t + 1) To 10
-            result &= "<tr><td class=""rowItem"">"
-            result &= "<table cellpadding=0 cellspacing=0><tr class=""rowItem""><td >&nbsp;</td><td class=""title"" rowspan=2>&nbsp;</td></tr>"
-            result &= "<tr><td class=""number"">&nbsp;</td></tr></table>"
-            result &= "</td></tr>"
+            result.Append("<tr><td class=""rowItem"">")
+            result.Append("<table cellpadding=0 cellspacing=0><tr class=""rowItem""><td >&nbsp;</td><td class=""title"" rowspan=2>&nbsp;</td></tr>")
+            result.Append("<tr><td class=""number"">&nbsp;</td></tr></table>")
+            result.Append("</td></tr>")
         Next
-        result &= "</table>"
-        Return result
+        result.Append("</table>")
+        Return result.ToString
     End Function
 
     Function doMenu(func As String, ByRef webPos As Integer) As String

@@ -74,6 +74,7 @@ Namespace Global.System.Data.OleDb
     End Class
 
     Public Class OleDbDataReader
+        Implements IDisposable
         Private ReadOnly inner As SqliteDataReader
 
         Friend Sub New(inner As SqliteDataReader)
@@ -84,7 +85,7 @@ Namespace Global.System.Data.OleDb
             Return inner.Read()
         End Function
 
-        Public Sub Close()
+        Public Sub Close() Implements IDisposable.Dispose
             inner.Close()
         End Sub
 

@@ -96,6 +96,20 @@ Public Class MenuTests
     End Sub
 
     <Fact>
+    Public Sub ListsOfMoreThan5000SongsAreWhole()
+        Fresh()
+        Sql("WITH RECURSIVE n(i) AS (SELECT 1 UNION ALL SELECT i + 1 FROM n WHERE i < 5001)
+             INSERT INTO Tbl_Song SELECT 'e' || i, 1, 'e' || i, 4, 100, 1, 3, '五月天', '', 'e.wav', 0, '2020/01/01 00:00:00', 1, '', NULL FROM n")
+        Try
+            Press(Keys.Enter, Keys.Down, Keys.Down, Keys.Down, Keys.Enter, Keys.Enter)
+            Assert.Equal(5001, Rows().Length)
+            Assert.Contains("getMenu('song_e5001')", Web("menu_stroke_1,4"))
+        Finally
+            Sql("delete from Tbl_Song where Song_Type=4")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ClearAndShuffleAskFirst()
         Dim f = Fresh()
         Ui(Sub()
