@@ -481,7 +481,7 @@ Module webServer
 
             Case func.StartsWith("menu_singer_")
                 t = webListResult(loadSong($"Select * from qty_songnew where SingerID={Val(Mid(func, 13))} order by Word, Title", -1))
-                webPos += 1
+                webPos = Math.Min(10, webPos + 1)
                 menuFunc = True
 
             Case func.StartsWith("menu_lang_")
@@ -581,59 +581,70 @@ Module webServer
             End Try
             Dim request = context.Request
             Dim response = context.Response
-            If request.HttpMethod = "GET" Then
-                Dim relativePath = request.Url.AbsolutePath.TrimStart("/"c)
-                If relativePath = "" Then relativePath = "index.html" ' 預設首頁
-                Dim requestedPath = Path.GetFullPath(Path.Combine(rootFolder, relativePath))
-                Dim rootFull = Path.GetFullPath(rootFolder)
-                If Not rootFull.EndsWith(Path.DirectorySeparatorChar) Then rootFull &= Path.DirectorySeparatorChar
-                Dim isInRoot = requestedPath.StartsWith(rootFull, StringComparison.OrdinalIgnoreCase)
-                Dim fileName = Path.GetFileName(requestedPath).ToLower()
-                If isInRoot AndAlso (File.Exists(requestedPath) OrElse fileName = "dofunc") Then
-                    If fileName = "dofunc" OrElse Path.GetExtension(requestedPath).ToLower() = ".htm" OrElse Path.GetExtension(requestedPath).ToLower() = ".html" OrElse Path.GetExtension(requestedPath).ToLower() = ".jet" Then
-                        Dim result As String = ""
-                        If fileName <> "dofunc" Then
-                            result = addHead(File.ReadAllText(requestedPath, System.Text.Encoding.UTF8))
-                        Else
-                            func = request.QueryString.Item("f")
-                            If func = "back" Then
-                                If webPos > 1 Then
-                                    funcArray(webPos) = ""
-                                    webPos -= 1
-                                    result = Mid(funcArray(webPos), 6)
-                                Else
-                                    result = "main"
-                                End If
+            Try
+                If request.HttpMethod = "GET" Then
+                    Dim relativePath = request.Url.AbsolutePath.TrimStart("/"c)
+                    If relativePath = "" Then relativePath = "index.html" ' 預設首頁
+                    Dim requestedPath = Path.GetFullPath(Path.Combine(rootFolder, relativePath))
+                    Dim rootFull = Path.GetFullPath(rootFolder)
+                    If Not rootFull.EndsWith(Path.DirectorySeparatorChar) Then rootFull &= Path.DirectorySeparatorChar
+                    Dim isInRoot = requestedPath.StartsWith(rootFull, StringComparison.OrdinalIgnoreCase)
+                    Dim fileName = Path.GetFileName(requestedPath).ToLower()
+                    If isInRoot AndAlso (File.Exists(requestedPath) OrElse fileName = "dofunc") Then
+                        If fileName = "dofunc" OrElse Path.GetExtension(requestedPath).ToLower() = ".htm" OrElse Path.GetExtension(requestedPath).ToLower() = ".html" OrElse Path.GetExtension(requestedPath).ToLower() = ".jet" Then
+                            Dim result As String = ""
+                            If fileName <> "dofunc" Then
+                                result = addHead(File.ReadAllText(requestedPath, System.Text.Encoding.UTF8))
                             Else
-                                result = doMenu(func, webPos)
-                            End If
+                                func = If(request.QueryString.Item("f"), "")
+                                If func = "back" Then
+                                    If webPos > 1 Then
+                                        funcArray(webPos) = ""
+                                        webPos -= 1
+                                        result = Mid(funcArray(webPos), 6)
+                                    Else
+                                        result = "main"
+                                    End If
+                                Else
+                                    result = doMenu(func, webPos)
+                                End If
 
+                            End If
+                            If menuFunc Then funcArray(webPos) = func
+                            Dim buffer As Byte() = System.Text.Encoding.UTF8.GetBytes(result)
+                            response.ContentType = "text/html"
+                            response.ContentLength64 = buffer.Length
+                            response.StatusCode = 200
+                            response.OutputStream.Write(buffer, 0, buffer.Length)
+                        Else
+                            Dim buffer = File.ReadAllBytes(requestedPath)
+                            response.ContentType = GetMimeType(requestedPath)
+                            response.ContentLength64 = buffer.Length
+                            response.StatusCode = 200
+                            response.OutputStream.Write(buffer, 0, buffer.Length)
                         End If
-                        If menuFunc Then funcArray(webPos) = func
-                        Dim buffer As Byte() = System.Text.Encoding.UTF8.GetBytes(result)
-                        response.ContentType = "text/html"
-                        response.ContentLength64 = buffer.Length
-                        response.StatusCode = 200
-                        response.OutputStream.Write(buffer, 0, buffer.Length)
                     Else
-                        Dim buffer = File.ReadAllBytes(requestedPath)
-                        response.ContentType = GetMimeType(requestedPath)
-                        response.ContentLength64 = buffer.Length
-                        response.StatusCode = 200
-                        response.OutputStream.Write(buffer, 0, buffer.Length)
+                        Dim msg = System.Text.Encoding.UTF8.GetBytes("<html><h1>BrateTra WebService<br><br><font color=red>404 - File Not Found</font></h1></html>")
+                        response.StatusCode = 404
+                        response.ContentType = "text/html"
+                        response.ContentLength64 = msg.Length
+                        response.OutputStream.Write(msg, 0, msg.Length)
                     End If
+                    response.OutputStream.Close()
                 Else
-                    Dim msg = System.Text.Encoding.UTF8.GetBytes("<html><h1>BrateTra WebService<br><br><font color=red>404 - File Not Found</font></h1></html>")
-                    response.StatusCode = 404
-                    response.ContentType = "text/html"
-                    response.ContentLength64 = msg.Length
-                    response.OutputStream.Write(msg, 0, msg.Length)
+                    response.StatusCode = 405 ' Method Not Allowed
+                    response.Close()
                 End If
-                response.OutputStream.Close()
-            Else
-                response.StatusCode = 405 ' Method Not Allowed
-                response.Close()
-            End If
+            Catch ex As Exception
+                ' A bad command or a failed read ends this request only, with 500 Internal Server
+                ' Error; once a client that has gone away has had the headers, the connection is dropped.
+                Try
+                    response.StatusCode = 500
+                    response.Close()
+                Catch
+                    response.Abort()
+                End Try
+            End Try
         End While
     End Sub
 

@@ -42,6 +42,11 @@ Public Class WebTests
         Web("menu_singer")
         Assert.Equal("main", Web("back"))
         Assert.Equal("main", Web("back"))
+        ' A singer's link tapped again and again goes no deeper than the ten levels kept.
+        For i As Integer = 1 To 12
+            Web("menu_singer_4")
+        Next
+        Assert.Equal("singer_4", Web("back"))
     End Sub
 
     <Fact>
@@ -113,6 +118,11 @@ Public Class WebTests
         Assert.Equal("無此命令", Web("nothing"))
         Dim ex = Assert.Throws(Of Net.WebException)(Sub() Call New Net.WebClient().DownloadString($"http://127.0.0.1:{Port}/none.html"))
         Assert.Equal(Net.HttpStatusCode.NotFound, CType(ex.Response, Net.HttpWebResponse).StatusCode)
+        ' A request without a command, and a stroke group without its language, leave the server answering.
+        Assert.Equal("無此命令", New Net.WebClient With {.Encoding = Text.Encoding.UTF8}.DownloadString($"http://127.0.0.1:{Port}/dofunc"))
+        ex = Assert.Throws(Of Net.WebException)(Sub() Web("menu_stroke_5"))
+        Assert.Equal(Net.HttpStatusCode.InternalServerError, CType(ex.Response, Net.HttpWebResponse).StatusCode)
+        Assert.Equal("無此命令", Web("nothing"))
     End Sub
 
     <Fact>
