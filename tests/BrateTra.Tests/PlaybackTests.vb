@@ -45,6 +45,14 @@ Public Class PlaybackTests
         Assert.Equal("", nowTitle)
         Assert.Equal("--:-- / --:--", nowTime)
         Assert.Equal(Ui(Function() Global.BrateTra.My.MyProject.Forms.frmMarkee.ktvMarkee), Ui(Function() Global.BrateTra.My.MyProject.Forms.frmMarkee.labMarkee.Text))
+        ' Beside its text, the status line shows the window's colour, not what was drawn before.
+        Assert.True(Ui(Function()
+                           Dim l = Form1.Instance.labStatus
+                           Using b As New Drawing.Bitmap(l.Width, l.Height)
+                               l.DrawToBitmap(b, l.ClientRectangle)
+                               Return b.GetPixel(l.Width - 2, l.Height - 2).ToArgb = Form1.Instance.BackColor.ToArgb
+                           End Using
+                       End Function))
     End Sub
 
     <Fact>
