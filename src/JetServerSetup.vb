@@ -46,16 +46,17 @@ Module JetServerSetup
     End Sub
 
     Public Function IsUrlAclRegistered(url As String) As Boolean
-        Dim p = Process.Start(New ProcessStartInfo("netsh", "http show urlacl") With {
+        Using p = Process.Start(New ProcessStartInfo("netsh", "http show urlacl") With {
             .UseShellExecute = False,
             .RedirectStandardOutput = True,
             .CreateNoWindow = True
         })
-        ' Read all output before waiting, or a full pipe could block netsh from exiting.
-        Dim output = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        ' This is a case-insensitive substring match against the whole listing.
-        Return output.ToLower().Contains(url.ToLower())
+            ' Read all output before waiting, or a full pipe could block netsh from exiting.
+            Dim output = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            ' This is a case-insensitive substring match against the whole listing.
+            Return output.ToLower().Contains(url.ToLower())
+        End Using
     End Function
 
     Private Sub RegisterUrlAcl(url As String, user As String)
@@ -68,16 +69,17 @@ Module JetServerSetup
 
     Public Function IsFirewallRuleExists(ruleName As String) As Boolean
         Try
-            Dim proc = Process.Start(New ProcessStartInfo("netsh", $"advfirewall firewall show rule name=""{CleanArg(ruleName)}""") With {
+            Using proc = Process.Start(New ProcessStartInfo("netsh", $"advfirewall firewall show rule name=""{CleanArg(ruleName)}""") With {
             .UseShellExecute = False,
             .RedirectStandardOutput = True,
             .RedirectStandardError = True,
             .CreateNoWindow = True
         })
-            proc.WaitForExit()
-            ' netsh exits with 0 only when a rule with that name was found. A failed start also
-            ' counts as no rule.
-            Return proc.ExitCode = 0
+                proc.WaitForExit()
+                ' netsh exits with 0 only when a rule with that name was found. A failed start also
+                ' counts as no rule.
+                Return proc.ExitCode = 0
+            End Using
         Catch ex As Exception
             Console.WriteLine("檢查防火牆規則時發生錯誤：" & ex.Message)
             Return False
@@ -121,16 +123,17 @@ Module JetServerSetup
         }
 
         Try
-            Dim p = Process.Start(psi)
-            Dim output = p.StandardOutput.ReadToEnd()
-            Dim errOutput = p.StandardError.ReadToEnd()
-            p.WaitForExit()
+            Using p = Process.Start(psi)
+                Dim output = p.StandardOutput.ReadToEnd()
+                Dim errOutput = p.StandardError.ReadToEnd()
+                p.WaitForExit()
 
-            If p.ExitCode = 0 Then
-                Console.WriteLine($"✅ {description} 成功")
-            Else
-                Console.WriteLine($"❌ {description} 失敗: {errOutput}")
-            End If
+                If p.ExitCode = 0 Then
+                    Console.WriteLine($"✅ {description} 成功")
+                Else
+                    Console.WriteLine($"❌ {description} 失敗: {errOutput}")
+                End If
+            End Using
         Catch ex As Exception
             Console.WriteLine($"錯誤於 {description}: {ex.Message}")
         End Try

@@ -521,7 +521,7 @@ Module Main
         Dim commd As OleDb.OleDbCommand
         ' Raises the play count and stamps LastPlay. The history menu and the Count>0 filters
         ' depend on both. The date is written as a #yyyy/MM/dd HH:mm:ss# literal.
-        commd = New OleDb.OleDbCommand($"Update Tbl_song set Song_Count=Song_Count+1, Song_lastPlay=#{Date.Now.ToString("yyyy/MM/dd HH:mm:ss")}# where Song_ID='{Replace(songID, "'", "''")}'", conn)
+        commd = New OleDb.OleDbCommand($"Update Tbl_song set Song_Count=Song_Count+1, Song_lastPlay=#{Date.Now.ToString("yyyy/MM/dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)}# where Song_ID='{Replace(songID, "'", "''")}'", conn)
         commd.ExecuteNonQuery()
     End Sub
 

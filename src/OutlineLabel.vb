@@ -13,13 +13,13 @@ Public Class OutlineLabel
         Dim sFormat As New StringFormat()
         sFormat.Alignment = StringAlignment.Center
         sFormat.LineAlignment = StringAlignment.Center
+        Dim backBrush As New SolidBrush(outlineColor)
 
         ' 顯示四周的外圍
         For i As Integer = -2 To 2
             For j As Integer = -2 To 2
                 ' The centre is skipped because the fill is drawn there last.
                 If i <> 0 Or j <> 0 Then
-                    Dim backBrush As New SolidBrush(outlineColor)
                     g.DrawString(Me.Text, Me.Font, backBrush, _
                     New RectangleF(0 + i, 0 + j, Me.Width, Me.Height), _
                     sFormat)
@@ -28,9 +28,13 @@ Public Class OutlineLabel
         Next
 
         ' 顯示文字
-        g.DrawString(Me.Text, Me.Font, New SolidBrush(backColor), _
-        New RectangleF(0, 0, Me.Width, Me.Height), _
-        sFormat)
+        Using foreBrush As New SolidBrush(backColor)
+            g.DrawString(Me.Text, Me.Font, foreBrush, _
+            New RectangleF(0, 0, Me.Width, Me.Height), _
+            sFormat)
+        End Using
+        backBrush.Dispose()
+        sFormat.Dispose()
     End Sub
 
 End Class

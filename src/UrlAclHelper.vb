@@ -46,18 +46,19 @@ Module UrlAclHelper
 
     ' 檢查是否已經註冊過該 URL
     Private Function IsUrlAclRegistered(url As String) As Boolean
-        Dim proc = Process.Start(New ProcessStartInfo("netsh", "http show urlacl") With {
+        Using proc = Process.Start(New ProcessStartInfo("netsh", "http show urlacl") With {
             .UseShellExecute = False,
             .RedirectStandardOutput = True,
             .CreateNoWindow = True
         })
 
-        ' Reading the output before waiting keeps a full pipe from blocking netsh.
-        Dim output = proc.StandardOutput.ReadToEnd()
-        proc.WaitForExit()
+            ' Reading the output before waiting keeps a full pipe from blocking netsh.
+            Dim output = proc.StandardOutput.ReadToEnd()
+            proc.WaitForExit()
 
-        ' Case-insensitive substring match against the whole listing.
-        Return output.ToLower().Contains(url.ToLower())
+            ' Case-insensitive substring match against the whole listing.
+            Return output.ToLower().Contains(url.ToLower())
+        End Using
     End Function
 
     ' 實際註冊 URLACL
@@ -69,17 +70,18 @@ Module UrlAclHelper
             .CreateNoWindow = True
         }
         psi.Arguments = $"http add urlacl url={url} user={user}"
-        Dim proc = Process.Start(psi)
+        Using proc = Process.Start(psi)
 
-        Dim output = proc.StandardOutput.ReadToEnd()
-        Dim errorOutput = proc.StandardError.ReadToEnd()
-        proc.WaitForExit()
+            Dim output = proc.StandardOutput.ReadToEnd()
+            Dim errorOutput = proc.StandardError.ReadToEnd()
+            proc.WaitForExit()
 
-        If proc.ExitCode = 0 Then
-            Console.WriteLine("✅ URLACL 註冊成功")
-        Else
-            Console.WriteLine("❌ 註冊失敗：" & errorOutput)
-        End If
+            If proc.ExitCode = 0 Then
+                Console.WriteLine("✅ URLACL 註冊成功")
+            Else
+                Console.WriteLine("❌ 註冊失敗：" & errorOutput)
+            End If
+        End Using
     End Sub
 
 
