@@ -636,8 +636,8 @@ Module webServer
                     response.Close()
                 End If
             Catch ex As Exception
-                ' A bad command or a failed read ends this request only, with 500 Internal Server
-                ' Error; once a client that has gone away has had the headers, the connection is dropped.
+                ' A bad command or a failed read answers 500 and ends this request only; when the
+                ' headers are already out (a client gone mid-write), the connection is dropped.
                 Try
                     response.StatusCode = 500
                     response.Close()
