@@ -48,6 +48,8 @@ Public Class frmMarkee
                     Else
                         labMarkee.Text = nowPlayTitle
                     End If
+                Else
+                    labMarkee.Text = ktvMarkee
                 End If
             End If
         End With
