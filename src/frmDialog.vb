@@ -39,7 +39,9 @@ Public Class frmDialog
 
         showBox.picQRCode.Visible = False
         showBox.picQRCodeBG.Visible = False
-        Return showBox.ShowDialog
+        Using showBox
+            Return showBox.ShowDialog
+        End Using
     End Function
 
     Public Shared Function showShuffle() As DialogResult
@@ -57,7 +59,9 @@ Public Class frmDialog
 
         showBox.picQRCode.Visible = False
         showBox.picQRCodeBG.Visible = False
-        Return showBox.ShowDialog
+        Using showBox
+            Return showBox.ShowDialog
+        End Using
     End Function
     Public Shared Function showQRCode() As DialogResult
         Dim showBox As New frmDialog
@@ -94,7 +98,11 @@ Public Class frmDialog
         showBox.picQRCodeBG.Visible = True
         showBox.labURL.Visible = True
 
-        Return showBox.ShowDialog
+        Using bitmap
+            Using showBox
+                Return showBox.ShowDialog
+            End Using
+        End Using
     End Function
 
     Public Shared Function showSearch() As DialogResult
@@ -115,7 +123,9 @@ Public Class frmDialog
         showBox.picQRCodeBG.Visible = False
 
         showBox.txtSearch.Focus()
-        Return showBox.ShowDialog
+        Using showBox
+            Return showBox.ShowDialog
+        End Using
     End Function
 
     ''' <summary>
