@@ -19,7 +19,7 @@ Public Class Form1
             Me.Close()
             Return
         End If
-        Dim playBounds = screenBounds(playScrren)
+        Dim playBounds = screenBounds(playScreen)
         frmPlayer.Show()
         frmPlayer.Bounds = playBounds
         frmPlayer.fadein()

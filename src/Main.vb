@@ -12,7 +12,7 @@ Module Main
     Public version = Application.ProductVersion
 
     '搖控器設定
-    Public mainScreen As Integer = 0, playScrren As Integer = 1
+    Public mainScreen As Integer = 0, playScreen As Integer = 1
     Public nowVolume As Integer = 100, lastVolume As Integer = nowVolume
     Public isPaused As Boolean = False
     Public nowDuration As Long = -1
@@ -52,7 +52,7 @@ Module Main
     Public Sub StartAPP()
         '不易出問題的設定
         mainScreen = 0
-        playScrren = 0
+        playScreen = 0
         nowVolume = 100
         isPaused = False
         nowDuration = -1
@@ -75,7 +75,7 @@ Module Main
             writeIni("Settings", "volume", "100")
         End If
         mainScreen = readIniValue("Settings", "mainScreen", 0)
-        playScrren = readIniValue("Settings", "playScreen", 0)
+        playScreen = readIniValue("Settings", "playScreen", 0)
         ' Profile key lookup ignores case, so "Volume" finds the "volume" written above.
         nowVolume = readIniValue("Settings", "Volume", 100)
         topmostSetting = readIniString("Settings", "Topmost", "No")

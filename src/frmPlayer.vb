@@ -49,8 +49,8 @@ Public Class frmPlayer
     End Sub
 
     Private Sub playPanel_DoubleClick(sender As Object, e As EventArgs) Handles playPanel.DoubleClick
-        ' This only brings Form1 forward when mainScreen equals playScrren.
-        If mainScreen = playScrren Then Form1.Focus()
+        ' This only brings Form1 forward when mainScreen equals playScreen.
+        If mainScreen = playScreen Then Form1.Focus()
     End Sub
 
     Private Sub frmPlayer_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
