@@ -131,7 +131,7 @@ Public Class frmDialog
     ''' <summary>
     ''' Handles Shown, not Load, because focus only takes once the form is visible.
     ''' </summary>
-    Private Sub frmDialog_Load(sender As Object, e As EventArgs) Handles Me.Shown
+    Private Sub frmDialog_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         If txtSearch.Visible Then
             txtSearch.Focus()
             txtSearch.SelectAll()
@@ -141,7 +141,7 @@ Public Class frmDialog
     ''' <summary>
     ''' Enter goes through the OK button, so trimming and DialogResult are the same as for a click.
     ''' </summary>
-    Private Sub TtxtSearch_KeyDown(sender As Object, e As KeyEventArgs) Handles txtSearch.KeyDown
+    Private Sub txtSearch_KeyDown(sender As Object, e As KeyEventArgs) Handles txtSearch.KeyDown
         If e.KeyCode = Keys.Enter Then
             e.Handled = True
             e.SuppressKeyPress = True ' 阻止系統叮咚聲 

@@ -25,7 +25,7 @@ Public Class frmMarkee
             Return parameters
         End Get
     End Property
-    Private Sub playScreen_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
+    Private Sub frmMarkee_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
         labMarkee.Left = Me.Width
         ' Rnd is in [0, 1), so this picks an index from 1 to 10.
         Dim i As Integer = Int(10 * Rnd() + 1)

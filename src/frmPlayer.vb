@@ -13,12 +13,12 @@ Public Class frmPlayer
 
     Private speed As Integer = 5
 
-    Private Sub playScreen_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub frmPlayer_Load(sender As Object, e As EventArgs) Handles Me.Load
         playPanel.Top = 0
         playPanel.Left = 0
     End Sub
 
-    Private Sub playScreen_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
+    Private Sub frmPlayer_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
         playPanel.Width = Me.Width
         playPanel.Height = Me.Height
     End Sub
