@@ -280,32 +280,32 @@ Module webServer
 
     Function webListResult(n As Integer) As String
         Dim result As New System.Text.StringBuilder("<table id=""tbl_menu"" cellpadding=0 cellspacing=0>")
-        Dim data1, data2, data3, data4, data5, data6 As String
-        Dim data As Object
+        Dim singer, number, title, sex, singerId, func As String
+        Dim fields As Object
         Dim t As Integer = 0
         For i As Integer = 1 To n
-            data = webMenu(i).ToString.Split(vbTab)
-            data6 = If(data.Length > 0, data(0), "")
-            data1 = If(data.Length > 1, data(1), "")
-            data2 = If(data.Length > 2, data(2), "")
-            data4 = If(data.Length > 3, data(3), "")
-            data3 = If(data.Length > 4, data(4), "")
-            data5 = If(data.Length > 5, data(5), "")
+            fields = webMenu(i).Split(vbTab)
+            func = If(fields.Length > 0, fields(0), "")
+            singer = If(fields.Length > 1, fields(1), "")
+            number = If(fields.Length > 2, fields(2), "")
+            sex = If(fields.Length > 3, fields(3), "")
+            title = If(fields.Length > 4, fields(4), "")
+            singerId = If(fields.Length > 5, fields(5), "")
             result.Append("<tr ><td Class=""rowItem"">")
-            result.Append($"<table cellpadding=0 cellspacing=0><tr Class=""rowItem""><td Class=""singer{data4}""")
-            If IsNumeric(data2) Then
-                result.Append($" onClick=""getMenu('singer_{data5}');""")
+            result.Append($"<table cellpadding=0 cellspacing=0><tr Class=""rowItem""><td Class=""singer{sex}""")
+            If IsNumeric(number) Then
+                result.Append($" onClick=""getMenu('singer_{singerId}');""")
             Else
-                result.Append($" onClick=""getMenu('{data6}');""")
+                result.Append($" onClick=""getMenu('{func}');""")
             End If
-            result.Append($">{data1}</td><td class=""title"" rowspan=2 onClick=""getMenu('{data6}');"">{data3}</td></tr>")
+            result.Append($">{singer}</td><td class=""title"" rowspan=2 onClick=""getMenu('{func}');"">{title}</td></tr>")
             result.Append($"<tr><td class=""number""")
-            If IsNumeric(data2) Then
-                result.Append($" onClick=""getMenu('singer_{data5}');""")
+            If IsNumeric(number) Then
+                result.Append($" onClick=""getMenu('singer_{singerId}');""")
             Else
-                result.Append($" onClick=""getMenu('{data6}');""")
+                result.Append($" onClick=""getMenu('{func}');""")
             End If
-            result.Append($">{data2}</td></tr></table>")
+            result.Append($">{number}</td></tr></table>")
             result.Append("</td></tr>")
             t += 1
         Next
@@ -485,29 +485,29 @@ Module webServer
                 menuFunc = True
 
             Case func.StartsWith("menu_lang_")
-                Dim t1 As String = Mid(func, 11)
-                webMenu(1) = $"stroke_1,{t1}{vbTab}{vbTab}{vbTab}{vbTab}一字部"
-                webMenu(2) = $"stroke_2,{t1}{vbTab}{vbTab}{vbTab}{vbTab}二字部"
-                webMenu(3) = $"stroke_3,{t1}{vbTab}{vbTab}{vbTab}{vbTab}三字部"
-                webMenu(4) = $"stroke_4,{t1}{vbTab}{vbTab}{vbTab}{vbTab}四字部"
-                webMenu(5) = $"stroke_5,{t1}{vbTab}{vbTab}{vbTab}{vbTab}五字部"
-                webMenu(6) = $"stroke_6,{t1}{vbTab}{vbTab}{vbTab}{vbTab}六字部"
-                webMenu(7) = $"stroke_7,{t1}{vbTab}{vbTab}{vbTab}{vbTab}七字部"
-                webMenu(8) = $"stroke_8,{t1}{vbTab}{vbTab}{vbTab}{vbTab}八字部"
-                webMenu(9) = $"stroke_9,{t1}{vbTab}{vbTab}{vbTab}{vbTab}九字部"
-                webMenu(10) = $"stroke_10,{t1}{vbTab}{vbTab}{vbTab}{vbTab}十字部以上"
+                Dim lang As String = Mid(func, 11)
+                webMenu(1) = $"stroke_1,{lang}{vbTab}{vbTab}{vbTab}{vbTab}一字部"
+                webMenu(2) = $"stroke_2,{lang}{vbTab}{vbTab}{vbTab}{vbTab}二字部"
+                webMenu(3) = $"stroke_3,{lang}{vbTab}{vbTab}{vbTab}{vbTab}三字部"
+                webMenu(4) = $"stroke_4,{lang}{vbTab}{vbTab}{vbTab}{vbTab}四字部"
+                webMenu(5) = $"stroke_5,{lang}{vbTab}{vbTab}{vbTab}{vbTab}五字部"
+                webMenu(6) = $"stroke_6,{lang}{vbTab}{vbTab}{vbTab}{vbTab}六字部"
+                webMenu(7) = $"stroke_7,{lang}{vbTab}{vbTab}{vbTab}{vbTab}七字部"
+                webMenu(8) = $"stroke_8,{lang}{vbTab}{vbTab}{vbTab}{vbTab}八字部"
+                webMenu(9) = $"stroke_9,{lang}{vbTab}{vbTab}{vbTab}{vbTab}九字部"
+                webMenu(10) = $"stroke_10,{lang}{vbTab}{vbTab}{vbTab}{vbTab}十字部以上"
                 t = webListResult(10)
                 webPos = 3
                 menuFunc = True
 
             Case func.StartsWith("menu_stroke_")
-                Dim ss As String() = Mid(func, 13).Split(",")
-                Dim ss1 As String = ss(0)
-                Dim ss2 As String = ss(1)
-                If ss1 = "10" Then
-                    t = webListResult(loadSong($"Select * from qty_songnew where TypeID={Val(ss2)} and Word>={Val(ss1)} order by Word, Title", -1))
+                Dim parts As String() = Mid(func, 13).Split(",")
+                Dim words As String = parts(0)
+                Dim lang As String = parts(1)
+                If words = "10" Then
+                    t = webListResult(loadSong($"Select * from qty_songnew where TypeID={Val(lang)} and Word>={Val(words)} order by Word, Title", -1))
                 Else
-                    t = webListResult(loadSong($"Select * from qty_songnew where TypeID={Val(ss2)} and Word={Val(ss1)} order by Title", -1))
+                    t = webListResult(loadSong($"Select * from qty_songnew where TypeID={Val(lang)} and Word={Val(words)} order by Title", -1))
                 End If
                 webPos = 4
                 menuFunc = True
