@@ -33,13 +33,12 @@ Public Class frmPlayer
     ''' </summary>
     Public Sub fadein()
         Me.Opacity = 0
-        Dim bg As frmPlayer = Me
         Dim fadeinTimer As New Timer()
         fadeinTimer.Interval = 50
 
         AddHandler fadeinTimer.Tick, Sub(s, e)
-                                         If bg.Opacity < 1 Then
-                                             bg.Opacity += 0.05
+                                         If Me.Opacity < 1 Then
+                                             Me.Opacity += 0.05
                                          Else
                                              fadeinTimer.Stop()
                                              fadeinTimer.Dispose()

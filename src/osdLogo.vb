@@ -9,10 +9,10 @@ Public Class osdLogo
 
     Protected Overrides ReadOnly Property CreateParams As CreateParams
         Get
-            Dim hP As CreateParams = MyBase.CreateParams
+            Dim cp As CreateParams = MyBase.CreateParams
             ' WS_EX_TOOLWINDOW keeps the overlay off the taskbar and out of Alt+Tab.
-            hP.ExStyle = hP.ExStyle Or &H80 ' WS_EX_TOOLWINDOW
-            Return hP
+            cp.ExStyle = cp.ExStyle Or &H80 ' WS_EX_TOOLWINDOW
+            Return cp
         End Get
     End Property
 
@@ -29,7 +29,6 @@ Public Class osdLogo
     End Sub
 
     Sub FadeIn()
-        Dim i = Me
 
         ' A call made while any fade is running is ignored, so FadeIn and FadeOut never overlap.
         If inFade = False Then
@@ -47,8 +46,8 @@ Public Class osdLogo
             AddHandler timer.Tick,
             Sub(s As Object, e As EventArgs)
                 ' 計算新的不透明度值
-                If i.Opacity < 1 * 0.5 Then
-                    i.Opacity += 0.05
+                If Me.Opacity < 0.5 Then
+                    Me.Opacity += 0.05
                 Else
                     ' 到達目標不透明度後停止計時器並釋放資源
                     timer.Stop()
@@ -65,7 +64,6 @@ Public Class osdLogo
     End Sub
 
     Sub FadeOut()
-        Dim i = Me
         If inFade = False Then
             inFade = True
             ' 設置計時器頻率 (單位是毫秒)
@@ -78,9 +76,9 @@ Public Class osdLogo
             Sub(s As Object, e As EventArgs)
                 ' 計算新的不透明度值
 
-                If i.Opacity > 0 Then
+                If Me.Opacity > 0 Then
                     ' Fades from the current opacity; from 0.5 this takes about 10 ticks.
-                    i.Opacity -= 0.05
+                    Me.Opacity -= 0.05
                 Else
                     ' 到達目標不透明度後停止計時器並釋放資源
                     timer.Stop()
