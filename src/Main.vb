@@ -195,12 +195,12 @@ Module Main
         commd.CommandText = "Select * From tbl_Song"
         commd.Connection = conn
         Dim reader As OleDb.OleDbDataReader = commd.ExecuteReader()
-        Dim co As Integer = reader.FieldCount
+        Dim fieldCount As Integer = reader.FieldCount
         reader.Close()
         ' A tbl_Song with exactly 14 fields is taken as the older layout. It gains Song_LastPlay
         ' and the qty_SongNew view that every menu query reads. Afterwards the table has 15
         ' fields, so this block does not run again.
-        If co = 14 Then
+        If fieldCount = 14 Then
             commd.CommandText = "ALTER TABLE Tbl_Song ADD COLUMN Song_LastPlay DateTime"
             commd.Connection = conn
             commd.ExecuteNonQuery()
@@ -316,10 +316,10 @@ Module Main
         Dim query As OleDb.OleDbCommand, reader As OleDb.OleDbDataReader
         query = New OleDb.OleDbCommand(sql, conn)
         reader = query.ExecuteReader()
-        Dim ac As Integer = 0
+        Dim added As Integer = 0
         ' Queues at most 10 random songs per call.
-        Do While reader.Read And ac < 10
-            ac += 1
+        Do While reader.Read And added < 10
+            added += 1
             Form1.addQue($"song{vbTab}{reader("Title").ToString()}{vbTab}{reader("Path").ToString()}{vbTab}{reader("FileName").ToString()}{vbTab}{reader("Channel").ToString()}{vbTab}{reader("SingerList").ToString()}{vbTab}{reader("ID").ToString()}{vbTab}{reader("Sex")}{vbTab}{reader("SingerID").ToString()}")
         Loop
         reader.Close()
@@ -327,7 +327,7 @@ Module Main
 
     '載入選單
     Public Sub loadMenu(ByVal func As String)
-        Dim sk As Boolean = False
+        Dim isFixedMenu As Boolean = False
         needListMenu = True
         Select Case func
             Case "main"
@@ -350,7 +350,7 @@ Module Main
                 menuFunction(5) = "autoplay"
                 menuFunction(6) = "history"
                 menuFunction(7) = "qrcode"
-                sk = True
+                isFixedMenu = True
                 lastMenuPos = 1
             Case "language"
                 For i As Integer = 1 To langItem
@@ -358,7 +358,7 @@ Module Main
                     menuFunction(i) = $"lang_{i}"
                 Next
                 menuItem = langItem
-                sk = True
+                isFixedMenu = True
                 lastMenuPos = 2
             Case "singer"
                 menu(1) = $"{vbTab}{vbTab}{vbTab}{vbTab}女　歌　手"
@@ -368,7 +368,7 @@ Module Main
                 menuFunction(2) = "sex_1"
                 menuFunction(3) = "sex_2"
                 menuItem = 3
-                sk = True
+                isFixedMenu = True
                 lastMenuPos = 2
             Case "ranking"
                 For i As Integer = 1 To 4
@@ -378,7 +378,7 @@ Module Main
                     menuFunction(i) = $"ranking_{i}"
                 Next
                 menuItem = 4
-                sk = True
+                isFixedMenu = True
                 lastMenuPos = 2
             Case "newsong"
                 For i As Integer = 1 To 4
@@ -386,7 +386,7 @@ Module Main
                     menuFunction(i) = $"newsong_{i}"
                 Next
                 menuItem = 4
-                sk = True
+                isFixedMenu = True
                 lastMenuPos = 2
             Case "autoplay"
                 menu(1) = $"{vbTab}{vbTab}{vbTab}{vbTab}國語排行自播"
@@ -408,20 +408,20 @@ Module Main
                 menuFunction(8) = "autoadd_2"
                 menuFunction(9) = "autoadd_3"
                 menuItem = 9
-                sk = True
+                isFixedMenu = True
                 lastMenuPos = 2
             Case "qrcode"
 
                 frmDialog.showQRCode()
 
             Case Else
-                sk = False
+                isFixedMenu = False
 
         End Select
 
         ' Fixed menus record themselves at a set depth: main at 1, its submenus at 2. Returning
         ' here skips the history push below.
-        If sk Then
+        If isFixedMenu Then
             lastMenu(lastMenuPos) = func
             Return
         End If
