@@ -602,20 +602,20 @@ Module Main
     Public localIp As String = ""
     Public Function getPlaylist() As String
         Dim s As String = $"<table id=""tbl_playlist"" cellpadding=0 cellspacing=0>"
-        Dim singer, song, channel, number As String
+        Dim singer, song, sex, number As String
 
         Dim arr
         Dim r As Integer = 0
-        ' Queue items are split by tab: field 0 is the singer, 1 the number, 2 the CSS class
-        ' suffix, 4 the title. Missing fields become empty.
+        ' Queue items are split by tab: field 0 is the singer, 1 the number, 2 the sex (the
+        ' CSS class suffix), 4 the title. Missing fields become empty.
         For i As Integer = 0 To Form1.lstFilename.Items.Count - 1
             arr = Form1.lstFilename.Items(i).ToString.Split(vbTab)
             singer = If(arr.Length > 0, arr(0), "")
             number = If(arr.Length > 1, arr(1), "")
-            channel = If(arr.Length > 2, arr(2), "")
+            sex = If(arr.Length > 2, arr(2), "")
             song = If(arr.Length > 4, arr(4), "")
             s += $"<tr id=""songlist_{i}"" class=""songlist""><td class=""rowItem"">"
-            s += $"<table cellpadding=0 cellspacing=0><tr class=""rowItem""><td class=""singer{channel}"">{singer}</td><td class=""title"" rowspan=2>{song}</td></tr>"
+            s += $"<table cellpadding=0 cellspacing=0><tr class=""rowItem""><td class=""singer{sex}"">{singer}</td><td class=""title"" rowspan=2>{song}</td></tr>"
             s += $"<tr><td class=""number"">{number}</td></tr></table>"
             s += $"</td></tr>"
             r += 1

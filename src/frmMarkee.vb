@@ -36,7 +36,7 @@ Public Class frmMarkee
             .Left -= speed
             ' Wraps only after the whole label has left the left edge, so text and colour change
             ' off-screen.
-            If .Left < 0 - .Width Then
+            If .Left < -.Width Then
                 .Left = Me.Width
                 Dim i As Integer = Int(10 * Rnd() + 1)
                 .ForeColor = markeeColor(i)
